@@ -29,10 +29,10 @@ Partial Public Class MainWindow
 
     Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
         Dim clp As CommandLineParser = New CommandLineParser()
-        Dim app As String = clp.GetValue("app")
-        Dim folder As String = clp.GetValue("folder")
-        Dim url As String = clp.GetValue("url")
-        Dim appfile As String = clp.GetValue("appfile")
+        Dim app As String = If(clp.GetValue("app"), "")
+        Dim folder As String = If(clp.GetValue("folder"), "")
+        Dim url As String = If(clp.GetValue("url"), "")
+        Dim appfile As String = If(clp.GetValue("appfile"), "")
         Console.WriteLine("App: " & app)
         Console.WriteLine("Folder: " & folder)
         Console.WriteLine("URL: " & url)
@@ -220,7 +220,7 @@ Partial Public Class MainWindow
                 Dim downloadedBytes As Long = 0
                 Dim buffer(8192 - 1) As Byte
 
-                updateFile.Maximum = totalBytes
+                updateFile.Maximum = 100
                 Directory.CreateDirectory(Path.GetDirectoryName(destinationPath))
                 Using fileStream As New FileStream(destinationPath, FileMode.Create, FileAccess.Write, FileShare.None, buffer.Length, True)
                     Using contentStream As Stream = Await response.Content.ReadAsStreamAsync()
