@@ -85,14 +85,17 @@ Partial Public Class MainWindow
     End Sub
     Private Function IsApplicationClosedWMI(applicationPath As String) As Boolean
         Try
-            Dim searcher As New Management.ManagementObjectSearcher("SELECT ExecutablePath FROM Win32_Process")
-            For Each obj As Management.ManagementObject In searcher.Get()
-                Dim exePath As String = TryCast(obj("ExecutablePath"), String)
-                Debug.WriteLine($"Process Path: {exePath}") ' Ausgabe zur Fehlerdiagnose
-                If Not String.IsNullOrEmpty(exePath) AndAlso String.Equals(exePath, applicationPath, StringComparison.OrdinalIgnoreCase) Then
-                    Return False
-                End If
-            Next
+            Using searcher As New Management.ManagementObjectSearcher("SELECT ExecutablePath FROM Win32_Process"), processes As Management.ManagementObjectCollection = searcher.Get()
+                For Each obj As Management.ManagementObject In processes
+                    Using obj
+                        Dim exePath As String = TryCast(obj("ExecutablePath"), String)
+                        Debug.WriteLine($"Process Path: {exePath}") ' Ausgabe zur Fehlerdiagnose
+                        If Not String.IsNullOrEmpty(exePath) AndAlso String.Equals(exePath, applicationPath, StringComparison.OrdinalIgnoreCase) Then
+                            Return False
+                        End If
+                    End Using
+                Next
+            End Using
             Return True
         Catch ex As Exception
             MessageBox.Show($"Fehler beim Überprüfen des Anwendungsstatus (WMI): {ex.Message}")
@@ -142,6 +145,7 @@ Partial Public Class MainWindow
             MsgBox("Bitte schließen Sie die Anwendung zuerst.")
             Exit Sub
         End If
+        BTN_Update.IsEnabled = False
         Dim downloadErrors As Boolean = False
         For Each currentFile In UpdateFiles
 
@@ -167,11 +171,6 @@ Partial Public Class MainWindow
                 System.IO.Directory.CreateDirectory(targetFolder)
             End If
 
-            If IO.File.Exists(destinationPath) Then
-                'Aktuelle Datei löschen
-                IO.File.Delete(destinationPath)
-            End If
-
             ' Datei heruntergeladen wurde, speichern des Updates und Fehlermeldung ausgeben
             Dim downloadSuccess As Boolean = Await DownloadFileAsync(currentFile.DownloadURL, destinationPath)
             If downloadSuccess Then
@@ -191,6 +190,7 @@ Partial Public Class MainWindow
             manager.SaveLocalVersion(onlineVersion)
             TB_UpdateStatus.Text = "Update erfolgreich."
         End If
+        BTN_Update.IsEnabled = True
 
 
 
@@ -212,6 +212,8 @@ Partial Public Class MainWindow
     End Function
 
     Private Async Function DownloadFileAsync(url As String, destinationPath As String) As Task(Of Boolean)
+        ' Die aktuelle Datei wird erst nach vollständigem Download ersetzt.
+        Dim downloadPath As String = destinationPath & ".download"
         Try
             Using response As HttpResponseMessage = Await client.GetAsync(url, HttpCompletionOption.ResponseHeadersRead)
                 response.EnsureSuccessStatusCode()
@@ -222,7 +224,7 @@ Partial Public Class MainWindow
 
                 updateFile.Maximum = 100
                 Directory.CreateDirectory(Path.GetDirectoryName(destinationPath))
-                Using fileStream As New FileStream(destinationPath, FileMode.Create, FileAccess.Write, FileShare.None, buffer.Length, True)
+                Using fileStream As New FileStream(downloadPath, FileMode.Create, FileAccess.Write, FileShare.None, buffer.Length, True)
                     Using contentStream As Stream = Await response.Content.ReadAsStreamAsync()
                         Dim bytesRead As Integer
                         Do
@@ -238,8 +240,10 @@ Partial Public Class MainWindow
                     End Using
                 End Using
             End Using
+            File.Move(downloadPath, destinationPath, True)
             Return True
         Catch ex As Exception
+            If File.Exists(downloadPath) Then File.Delete(downloadPath)
             MessageBox.Show($"Fehler beim Herunterladen der Datei: {ex.Message}")
             Return False
         End Try
