@@ -28,7 +28,7 @@ Partial Public Class MainWindow
 
 
     Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
-        Dim clp As CommandLineParser = New CommandLineParser()
+        Dim clp As New CommandLineParser()
         Dim app As String = If(clp.GetValue("app"), "")
         Dim folder As String = If(clp.GetValue("folder"), "")
         Dim url As String = If(clp.GetValue("url"), "")
@@ -149,7 +149,7 @@ Partial Public Class MainWindow
         Dim downloadErrors As Boolean = False
         For Each currentFile In UpdateFiles
 
-            currentFile.Status = (New SolidColorBrush(Colors.Yellow))
+            currentFile.Status = New SolidColorBrush(Colors.Yellow)
             Await Task.Delay(100)
             Dim baseFolder As String = installFolder
             Dim targetFolder As String = System.IO.Path.Combine(installFolder, currentFile.DestinationPath)
@@ -162,7 +162,7 @@ Partial Public Class MainWindow
 
             Dim destinationPath As String = System.IO.Path.Combine(targetFolder, currentFile.FileName)
             If Not IsInsideFolder(baseFolder, targetFolder) OrElse Not IsInsideFolder(baseFolder, destinationPath) Then
-                currentFile.Status = (New SolidColorBrush(Colors.Red))
+                currentFile.Status = New SolidColorBrush(Colors.Red)
                 downloadErrors = True
                 Continue For
             End If
@@ -174,9 +174,9 @@ Partial Public Class MainWindow
             ' Datei heruntergeladen wurde, speichern des Updates und Fehlermeldung ausgeben
             Dim downloadSuccess As Boolean = Await DownloadFileAsync(currentFile.DownloadURL, destinationPath)
             If downloadSuccess Then
-                currentFile.Status = (New SolidColorBrush(Colors.Green))
+                currentFile.Status = New SolidColorBrush(Colors.Green)
             Else
-                currentFile.Status = (New SolidColorBrush(Colors.Red))
+                currentFile.Status = New SolidColorBrush(Colors.Red)
                 downloadErrors = True
             End If
 
