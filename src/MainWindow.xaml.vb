@@ -155,8 +155,7 @@ Partial Public Class MainWindow
             Dim targetFolder As String = System.IO.Path.Combine(installFolder, currentFile.DestinationPath)
             If currentFile.DestinationPath.Contains("%appdata%") Then
                 baseFolder = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "LOKI")
-                targetFolder = baseFolder
-                targetFolder = targetFolder & currentFile.DestinationPath.Replace("%appdata%", "")
+                targetFolder = baseFolder & currentFile.DestinationPath.Replace("%appdata%", "")
             End If
             targetFolder = targetFolder.Replace("/", "\")
 
