@@ -8,6 +8,8 @@ Namespace LokiUpdateManager
     Public Class UpdateManager
         Private Shared ReadOnly client As New HttpClient
         Private ReadOnly localVersionPath As String
+        Private cachedFeedUrl As String
+        Private cachedFeed As C_UpdateInfo
 
         Public Sub New(appName As String)
             Dim appDataPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), appName)
@@ -42,9 +44,15 @@ Namespace LokiUpdateManager
         End Sub
 
         ' A feed that cannot be fetched or read gives Nothing, which counts as no update.
+        ' A feed read once is kept, so the version and the files come from the same document.
         Private Async Function GetFeedAsync(url As String) As Task(Of C_UpdateInfo)
+            If cachedFeed IsNot Nothing AndAlso url = cachedFeedUrl Then
+                Return cachedFeed
+            End If
             Try
-                Return JsonSerializer.Deserialize(Of C_UpdateInfo)(Await client.GetStringAsync(url))
+                cachedFeed = JsonSerializer.Deserialize(Of C_UpdateInfo)(Await client.GetStringAsync(url))
+                cachedFeedUrl = url
+                Return cachedFeed
             Catch ex As Exception
                 Return Nothing
             End Try
